@@ -1333,7 +1333,7 @@ Public Class ClassFCDATUM
 
         LAT2GR = v * 180 / PI
         LON2GR = l * 180 / PI
-        ALT2 = Z
+        ALT2 = Sqrt(X * X + Y * Y) / Cos(v) - c
 
     End Sub
 
@@ -2081,40 +2081,6 @@ Public Class ClassFCDATUM
             LONRES = MECY - LONDIF
         End If
 
-        MsgBox("E4 = " & FIME.ToString("F4"))
-        MsgBox("F4 = " & FIMN.ToString("F4"))
-        MsgBox("G4 = " & SNS)
-        MsgBox("H4 = " & FIMN2.ToString("F4"))
-        MsgBox("I4 = " & FIME2.ToString("F4"))
-        MsgBox("J4 = " & LAT1.ToString("F8"))
-        MsgBox("K4 = " & LAT2.ToString("F8"))
-        MsgBox("L4 = " & LAT3.ToString("F8"))
-        MsgBox("M4 = " & LAT4.ToString("F8"))
-        MsgBox("N4 = " & LAT5.ToString("F8"))
-        MsgBox("O4 = " & LAT6.ToString("F8"))
-        MsgBox("P4 = " & LATRES.ToString("F8"))
-        MsgBox("Q4 = " & LONDIF.ToString("F9"))
-        MsgBox("R4 = " & LONRES.ToString("F8"))
-        MsgBox("S4 = " & H1.ToString("F9"))
-        MsgBox("T4 = " & H2.ToString("F9"))
-        MsgBox("U4 = " & String.Format("{0,5:0.00000e+00}", H3))
-        MsgBox("V4 = " & String.Format("{0,8:0.00000e+00}", H4))
-        MsgBox("W4 = " & String.Format("{0,11:0.00000e+00}", HI1))
-        MsgBox("X4 = " & String.Format("{0,14:0.00000e+00}", HI2))
-        MsgBox("Y4 = " & H0.ToString("F4"))
-        MsgBox("Z4 = " & N1.ToString("F5"))
-        MsgBox("AA4 = " & N2.ToString("F8"))
-        MsgBox("AB4 = " & N3.ToString("F9"))
-        MsgBox("AC4 = " & String.Format("{0,5:0.00000e+00}", N4))
-        MsgBox("AD4 = " & String.Format("{0,8:0.00000e+00}", N5))
-        MsgBox("AE4 = " & LATC6.ToString("F9"))
-        MsgBox("AF4 = " & LONC5.ToString("F9"))
-        MsgBox("AG4 = " & LATC2.ToString("F6"))
-        MsgBox("AH4 = " & LATC4.ToString("F5"))
-        MsgBox("AI4 = " & LONC1.ToString("F5"))
-        MsgBox("AJ4 = " & LONC3.ToString("F7"))
-        MsgBox("AK4 = " & QQ.ToString("F8"))
-
         If XNS = "N" Then
             LATSIG = LATRES
         End If
@@ -2132,17 +2098,8 @@ Public Class ClassFCDATUM
         LONM = Int((LONSIG * Sign(LONSIG) - Int(LONSIG * Sign(LONSIG))) * 60)
         LONS = ((LONSIG * Sign(LONSIG) - Int(LONSIG * Sign(LONSIG))) * 60 - Int((LONSIG * Sign(LONSIG) - Int(LONSIG * Sign(LONSIG))) * 60)) * 60
 
-        MsgBox("AL4 = " & LATSIG.ToString("F8"))
-        MsgBox("AM4 = " & LATG.ToString("F0"))
-        MsgBox("AN4 = " & LATM.ToString("F0"))
-        MsgBox("AO4 = " & LATS.ToString("F4"))
-        MsgBox("AP4 = " & LONSIG.ToString("F8"))
-        MsgBox("AQ4 = " & LONGD.ToString("F0"))
-        MsgBox("AR4 = " & LONM.ToString("F0"))
-        MsgBox("AS4 = " & LONS.ToString("F4"))
-
-        VVLONDEC = 123456.789
-        VVLATDEC = 123456.789
+        VVLONDEC = LONSIG
+        VVLATDEC = LATSIG
 
     End Sub
 
@@ -2400,13 +2357,12 @@ Public Class ClassFCDATUM
     End Function
 
     ''' <summary>
-    ''' Equals ½·ln((1 + value)/(1 − value)) and is defined for |value| &lt; 1. A zero argument
-    ''' makes both 1/value terms infinite, so the result is NaN.
+    ''' Equals ½·ln((1 + value)/(1 − value)) and is defined for |value| &lt; 1.
     ''' </summary>
     Public Function ATanH(ByVal value As Double) _
     As Double
-        Return Math.Log((1 / value + 1) / _
-                  (1 / value - 1)) / 2
+        Return Math.Log((1 + value) / _
+                  (1 - value)) / 2
     End Function
 
     Public Function ASinH(ByVal value As Double) _

@@ -60,6 +60,30 @@ Public Class ConversionTests
         AssertNear({2400012.802, 348929.293}, Answer(cad.FCGEORTM(Args(3, -23.5, -45.5, 45, "S", "W"))), 0.001)
     End Sub
 
+    <Fact>
+    Sub FCUTMGEO2_gives_latitude_0_on_the_equator()
+        AssertNear({0.0, -44.1013623398}, Answer(cad.FCUTMGEO2(Args(3, 600000.0, 0.0, 45, "N", "W"))), 0.00000001)
+    End Sub
+
+    <Fact>
+    Sub FCDATUM2_gives_the_height_on_the_target_ellipsoid_and_returns_on_the_way_back()
+        Dim sirgas = Answer(cad.FCADTUM2(Args(0, 3, -23.5, -47.9, 700.0)))
+        Assert.Equal(694.1, CDbl(sirgas(2)), 0.05)
+        AssertNear({-23.5, -47.9}, Answer(cad.FCADTUM2(Args(3, 0, sirgas(0), sirgas(1), sirgas(2)))), 0.00000001)
+    End Sub
+
+    <Fact>
+    Sub FCRTMGEO_gives_geographic_on_both_sides_of_the_meridian()
+        AssertNear({-23.5, -45.5}, Answer(cad.FCRTMGEO(Args(3, 348929.292662112, 2400012.80169245, 45, "S", "W"))), 0.00000001)
+        AssertNear({-23.5, -44.2}, Answer(cad.FCRTMGEO(Args(3, 481714.242894895, 2399874.17404121, 45, "S", "W"))), 0.00000001)
+    End Sub
+
+    <Fact>
+    Sub FCRTMGEO_inverts_FCGEORTM()
+        Dim rtm = Answer(cad.FCGEORTM(Args(3, -22.75, -46.1, 45, "S", "W")))
+        AssertNear({-22.75, -46.1}, Answer(cad.FCRTMGEO(Args(3, rtm(1), rtm(0), 45, "S", "W"))), 0.00000001)
+    End Sub
+
     <Theory>
     <InlineData("LAT", "23°30'00.000""S")>
     <InlineData("lon", "23°30'00.000""W")>
