@@ -1747,8 +1747,8 @@ Public Class ClassFCDATUM
         Dim rb As TypedValue() = rbfArgs.AsArray
         Dim arquivo As String = CType(rb.GetValue(0), TypedValue).Value
         Dim angulo As Single = CType(rb.GetValue(1), TypedValue).Value
-        ' Path.GetDirectoryName returns no trailing separator, hence the leading backslash.
-        Dim newarquivo As String = Path.GetDirectoryName(arquivo) + "\myimg.jpg"
+        ' Path.Combine adds the separator that Path.GetDirectoryName leaves off.
+        Dim newarquivo As String = Path.Combine(Path.GetDirectoryName(arquivo), "myimg.jpg")
         'Original image
         Dim imgOrig As Image = New Bitmap(arquivo)
 
