@@ -35,6 +35,7 @@ Public Class GdalTests
 
     <Fact>
     Sub FCUTMGEO3_answers_0_for_a_selector_without_a_code_and_for_a_folder_without_the_batch()
+        ' A good answer first, so that the failing calls can't read it back.
         cad.FCUTMGEO3(Args(stubs, 3, "7398000.0", "205300,0"))
         Assert.Equal(New Object() {"0", "0", 0}, Answer(cad.FCUTMGEO3(Args(stubs, 2, "7398000.0", "205300,0"))))
         Assert.Equal(New Object() {"0", "0", 0}, Answer(cad.FCUTMGEO3(Args(Path.GetTempPath(), 3, "7398000.0", "205300,0"))))
