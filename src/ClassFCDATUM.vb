@@ -238,7 +238,7 @@ Public Class ClassFCDATUM
 
     ''' <summary>
     ''' Lisp args: XDRV, datum selector, then two numbers written to GEOUTM-GEO.TXT in that order.
-    ''' Returns VVUTMY, VVUTMX and 1, or zeros and 0 on failure.
+    ''' Returns VVUTMY and VVUTMX as reals and 1, or zeros and 0 on failure.
     ''' </summary>
     <LispFunction("FCGEOUTM3")>
     Function FCGEOUTM3(ByVal rbfArgs As ResultBuffer) As ResultBuffer
@@ -253,7 +253,7 @@ Public Class ClassFCDATUM
 
             ARQTXT = XDRV + "GDAL\\" + "GEOUTM-GEO.TXT"
             Dim sw As New StreamWriter(ARQTXT)
-            LINHA = CStr(GEOE) + " " + CStr(GEON)
+            LINHA = GEOE.ToString(Globalization.CultureInfo.InvariantCulture) + " " + GEON.ToString(Globalization.CultureInfo.InvariantCulture)
             sw.Write(LINHA)
             sw.Close()
 
@@ -281,7 +281,7 @@ Public Class ClassFCDATUM
             VVUTMY = "0"
         End Try
 
-        Return New ResultBuffer(New TypedValue(5001, VVUTMY), New TypedValue(5001, VVUTMX), New TypedValue(5003, RETCOD))
+        Return New ResultBuffer(New TypedValue(5001, Val(VVUTMY)), New TypedValue(5001, Val(VVUTMX)), New TypedValue(5003, RETCOD))
     End Function
 
 
@@ -1586,23 +1586,23 @@ Public Class ClassFCDATUM
         ' XXNS and XXEW further down, not from the input.
         SDEG = CStr(Math.Abs(Fix(XDEC)))
         SMIN = CStr(Math.Abs(Fix((XDEC - Fix(XDEC)) * 60)))
-        SSEC = Format(Math.Abs(((XDEC - Fix(XDEC)) * 60 - Fix((XDEC - Fix(XDEC)) * 60)) * 60), "00.00000")
+        SSEC = Math.Abs(((XDEC - Fix(XDEC)) * 60 - Fix((XDEC - Fix(XDEC)) * 60)) * 60).ToString("00.00000", Globalization.CultureInfo.InvariantCulture)
 
         D001U = SDEG
         M001U = SMIN.PadLeft(2, "0"c)
         S001U = Fix(Val(SSEC)).ToString.PadLeft(2, "0"c)
-        S001Z = Val(SSEC).ToString
+        S001Z = Val(SSEC).ToString(Globalization.CultureInfo.InvariantCulture)
         S001Z = Fix((Val(S001Z) - Fix(Val(S001U))) * 100000).ToString.PadLeft(5, "0"c)
 
         XDEC = XXLONDEC
         SDEG = CStr(Math.Abs(Fix(XDEC)))
         SMIN = CStr(Math.Abs(Fix((XDEC - Fix(XDEC)) * 60)))
-        SSEC = Format(Math.Abs(((XDEC - Fix(XDEC)) * 60 - Fix((XDEC - Fix(XDEC)) * 60)) * 60), "00.00000")
+        SSEC = Math.Abs(((XDEC - Fix(XDEC)) * 60 - Fix((XDEC - Fix(XDEC)) * 60)) * 60).ToString("00.00000", Globalization.CultureInfo.InvariantCulture)
 
         D0001U = SDEG
         M001W = SMIN.PadLeft(2, "0"c)
         S001W = Fix(Val(SSEC)).ToString.PadLeft(2, "0"c)
-        S001X = Val(SSEC).ToString
+        S001X = Val(SSEC).ToString(Globalization.CultureInfo.InvariantCulture)
         S001X = Fix((Val(S001X) - Fix(Val(S001W))) * 100000).ToString.PadLeft(5, "0"c)
 
         ' Packs the parts as D.MMSSsssss text and parses them back, so the angle used below is

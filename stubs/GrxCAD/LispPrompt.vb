@@ -82,6 +82,7 @@ Module LispPrompt
     Private Function PrintValue(value As TypedValue) As String
         Select Case value.TypeCode
             Case 5001
+                If TypeOf value.Value Is String Then Throw New InvalidCastException("a real handed back as text")
                 Dim real = Convert.ToDouble(value.Value, CultureInfo.InvariantCulture)
                 Dim text = real.ToString("R", CultureInfo.InvariantCulture)
                 Return If(real = Math.Floor(real) AndAlso Math.Abs(real) < 1.0E+15, text & ".0", text)

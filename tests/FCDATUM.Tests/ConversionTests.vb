@@ -32,7 +32,9 @@ Public Class ConversionTests
 
     <Fact>
     Sub FCUTMGEO2_takes_the_hemisphere_and_side_from_its_letters()
-        AssertNear({-23.5015143126, -47.885575958}, Answer(cad.FCUTMGEO2(Args(3, 205300.0, 7398000.0, 45, "S", "W"))), 0.00000001)
+        Dim south = Answer(cad.FCUTMGEO2(Args(3, 205300.0, 7398000.0, 45, "S", "W")))
+        AssertNear({-23.5015143126, -47.885575958}, south, 0.00000001)
+        Assert.Equal(south, Answer(InCulture("pt-BR", Function() cad.FCUTMGEO2(Args(3, 205300.0, 7398000.0, 45, "S", "W")))))
         AssertNear({40.0011078305, -8.4997569706}, Answer(cad.FCUTMGEO2(Args(2, 542700.0, 4428000.0, 9, "N", "W"))), 0.00000001)
     End Sub
 

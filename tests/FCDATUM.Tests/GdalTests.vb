@@ -31,6 +31,8 @@ Public Class GdalTests
         Assert.Equal(7398138.0903, Number(utm(0)), 0.001)
         Assert.Equal(203822.6406, Number(utm(1)), 0.001)
         Assert.Equal(1, CInt(utm(2)))
+        Assert.IsType(Of Double)(utm(0))
+        Assert.Equal(utm, Answer(InCulture("pt-BR", Function() cad.FCGEOUTM3(Args(stubs, 3, -47.9, -23.5)))))
     End Sub
 
     <Fact>

@@ -17,4 +17,15 @@ Module Lisp
         Return result.AsArray().Select(Function(v) v.Value).ToArray()
     End Function
 
+    ''' <summary>Makes a call in a CAD that runs under the named culture, such as pt-BR with its decimal comma.</summary>
+    Function InCulture(Of T)(name As String, lispCall As Func(Of T)) As T
+        Dim before = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(name)
+        Try
+            Return lispCall()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = before
+        End Try
+    End Function
+
 End Module
