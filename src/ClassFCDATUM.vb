@@ -1713,16 +1713,18 @@ Public Class ClassFCDATUM
             req = CType(Net.WebRequest.Create(New Uri(cSTRURL)), Net.HttpWebRequest)
             ' ContentLength is −1 when the response carries no length header, and that path
             ' returns an empty string.
-            Dim DownloadFileSize As Long = req.GetResponse.ContentLength
+            Using resp As Net.WebResponse = req.GetResponse
+                Dim DownloadFileSize As Long = resp.ContentLength
 
-            If DownloadFileSize > 0 Then
-                Dim srp As New IO.StreamReader(req.GetResponse.GetResponseStream)
-                ' Each line overwrites cARQRES, so only the last one survives.
-                While srp.EndOfStream = False
-                    cARQRES = srp.ReadLine()
-                End While
-                srp.Close()
-            End If
+                If DownloadFileSize > 0 Then
+                    Dim srp As New IO.StreamReader(resp.GetResponseStream)
+                    ' Each line overwrites cARQRES, so only the last one survives.
+                    While srp.EndOfStream = False
+                        cARQRES = srp.ReadLine()
+                    End While
+                    srp.Close()
+                End If
+            End Using
 
         Catch
             cARQRES = ""
