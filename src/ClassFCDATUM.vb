@@ -1780,8 +1780,10 @@ Public Class ClassFCDATUM
 
             g.DrawImage(imgOrig, New PointF(0, 0))
         End Using
+        imgOrig.Dispose()
 
         bmpNova.Save(newarquivo, Imaging.ImageFormat.Jpeg)
+        bmpNova.Dispose()
 
         ' The file is reloaded and copied through a MemoryStream so the clipboard image does not
         ' depend on myimg.jpg; Image.FromFile holds the file until it is disposed.
