@@ -927,7 +927,7 @@ Public Class ClassFCDATUM
     End Sub
 
     <LispFunction("FCDATUM")>
-    Function FCADTUM(ByVal rbfArgs As ResultBuffer) As ResultBuffer
+    Function FCDATUM(ByVal rbfArgs As ResultBuffer) As ResultBuffer
         Dim rb As Array = rbfArgs.AsArray
         IDAT1 = CType(rb.GetValue(0), TypedValue).Value
         IDAT2 = CType(rb.GetValue(1), TypedValue).Value
@@ -1190,7 +1190,7 @@ Public Class ClassFCDATUM
 
 
     <LispFunction("FCDATUM2")>
-    Function FCADTUM2(ByVal rbfArgs As ResultBuffer) As ResultBuffer
+    Function FCDATUM2(ByVal rbfArgs As ResultBuffer) As ResultBuffer
         Dim rb As Array = rbfArgs.AsArray
         IDAT1 = CType(rb.GetValue(0), TypedValue).Value
         IDAT2 = CType(rb.GetValue(1), TypedValue).Value

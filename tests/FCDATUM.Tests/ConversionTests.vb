@@ -40,21 +40,21 @@ Public Class ConversionTests
 
     <Fact>
     Sub FCDATUM_shifts_SAD69_to_SIRGAS_and_back()
-        Dim sirgas = Answer(cad.FCADTUM(Args(0, 3, -23.5, -47.9, 700.0)))
+        Dim sirgas = Answer(cad.FCDATUM(Args(0, 3, -23.5, -47.9, 700.0)))
         AssertNear({-23.500485454, -47.900463722}, sirgas, 0.0000001)
-        Dim sad69 = Answer(cad.FCADTUM(Args(3, 0, sirgas(0), sirgas(1), sirgas(2))))
+        Dim sad69 = Answer(cad.FCDATUM(Args(3, 0, sirgas(0), sirgas(1), sirgas(2))))
         AssertNear({-23.5, -47.9}, sad69, 0.0000001)
         Assert.Equal(700.0, CDbl(sad69(2)), 0.01)
     End Sub
 
     <Fact>
     Sub FCDATUM_leaves_a_point_on_the_same_datum_where_it_was()
-        AssertNear({-23.5, -47.9, 700.0}, Answer(cad.FCADTUM(Args(3, 3, -23.5, -47.9, 700.0))), 0.00000001)
+        AssertNear({-23.5, -47.9, 700.0}, Answer(cad.FCDATUM(Args(3, 3, -23.5, -47.9, 700.0))), 0.00000001)
     End Sub
 
     <Fact>
     Sub FCDATUM2_shifts_through_geocentric_coordinates()
-        AssertNear({-23.5004854369, -47.9004637298}, Answer(cad.FCADTUM2(Args(0, 3, -23.5, -47.9, 700.0))), 0.00000001)
+        AssertNear({-23.5004854369, -47.9004637298}, Answer(cad.FCDATUM2(Args(0, 3, -23.5, -47.9, 700.0))), 0.00000001)
     End Sub
 
     <Fact>
@@ -69,9 +69,9 @@ Public Class ConversionTests
 
     <Fact>
     Sub FCDATUM2_gives_the_height_on_the_target_ellipsoid_and_returns_on_the_way_back()
-        Dim sirgas = Answer(cad.FCADTUM2(Args(0, 3, -23.5, -47.9, 700.0)))
+        Dim sirgas = Answer(cad.FCDATUM2(Args(0, 3, -23.5, -47.9, 700.0)))
         Assert.Equal(694.1, CDbl(sirgas(2)), 0.05)
-        AssertNear({-23.5, -47.9}, Answer(cad.FCADTUM2(Args(3, 0, sirgas(0), sirgas(1), sirgas(2)))), 0.00000001)
+        AssertNear({-23.5, -47.9}, Answer(cad.FCDATUM2(Args(3, 0, sirgas(0), sirgas(1), sirgas(2)))), 0.00000001)
     End Sub
 
     <Fact>
