@@ -508,7 +508,6 @@ Public Class ClassFCDATUM
     ''' </summary>
     Private Sub CONV_GEOUTM2()
 
-        Dim ds As Integer
         Dim EMC As Integer
 
         'SAD69
@@ -539,14 +538,12 @@ Public Class ClassFCDATUM
 
         ' IDAT must be 0 to 5; any other value makes the list index throw
         ' ArgumentOutOfRangeException.
-        ds = IDAT + 1
+        Dim SEMIEIXOS As New List(Of Double)(New Double() {SE20, SE21, SE22, SE23, SE24, SE25})
+        Dim SA As Double = SEMIEIXOS(IDAT)
 
-        Dim varui As New List(Of Double)(New Double() {SE20, SE21, SE22, SE23, SE24, SE25})
-        Dim SA As Double = varui(ds - 1)
-
-        Dim varmf1 As New List(Of Double)(New Double() {SRF0, SRF01, SRF02, SRF03, SRF04, SRF05})
+        Dim INV_ACHATAMENTOS As New List(Of Double)(New Double() {SRF0, SRF01, SRF02, SRF03, SRF04, SRF05})
         Dim SB As Double
-        Dim SRF0SEL As Double = varmf1(ds - 1)
+        Dim SRF0SEL As Double = INV_ACHATAMENTOS(IDAT)
         ' The SRF values are inverse flattening, so b = a(1 − 1/rf). SE1 is the first eccentricity
         ' and SE2 the second.
         SB = SA * (1 - 1 / SRF0SEL)
@@ -670,7 +667,6 @@ Public Class ClassFCDATUM
         Dim UTMNX As Double = UTMN
         Dim TMC As Double = MC
         Dim DEGLAT, DEGLON, DEGCM As Double
-        Dim ds As Integer
 
         'SAD69
         Dim SE20 As Double = 6378160.0
@@ -698,14 +694,12 @@ Public Class ClassFCDATUM
         'GRS80
         Dim SRF05 As Double = 298.257222101
 
-        ds = IDAT + 1
+        Dim SEMIEIXOS As New List(Of Double)(New Double() {SE20, SE21, SE22, SE23, SE24, SE25})
+        Dim SA As Double = SEMIEIXOS(IDAT)
 
-        Dim UVH As New List(Of Double)(New Double() {SE20, SE21, SE22, SE23, SE24, SE25})
-        Dim SA As Double = UVH(ds - 1)
-
-        Dim VUH1 As New List(Of Double)(New Double() {SRF0, SRF01, SRF02, SRF03, SRF04, SRF05})
+        Dim INV_ACHATAMENTOS As New List(Of Double)(New Double() {SRF0, SRF01, SRF02, SRF03, SRF04, SRF05})
         Dim SB As Double
-        Dim SRF0SEL As Double = VUH1(ds - 1)
+        Dim SRF0SEL As Double = INV_ACHATAMENTOS(IDAT)
         SB = SA * (1 - 1 / SRF0SEL)
 
         Dim SE1 As Double = Sqrt(SA ^ 2 - SB ^ 2) / SA
@@ -818,7 +812,6 @@ Public Class ClassFCDATUM
 
     Private Sub CONV_GEOUTM()
 
-        Dim ds As Integer
         Dim EMC As Integer
 
         'SAD69
@@ -847,14 +840,12 @@ Public Class ClassFCDATUM
         'GRS80
         Dim SRF05 As Double = 298.257222101
 
-        ds = IDAT + 1
+        Dim SEMIEIXOS As New List(Of Double)(New Double() {SE20, SE21, SE22, SE23, SE24, SE25})
+        Dim SA As Double = SEMIEIXOS(IDAT)
 
-        Dim varui As New List(Of Double)(New Double() {SE20, SE21, SE22, SE23, SE24, SE25})
-        Dim SA As Double = varui(ds - 1)
-
-        Dim varmf1 As New List(Of Double)(New Double() {SRF0, SRF01, SRF02, SRF03, SRF04, SRF05})
+        Dim INV_ACHATAMENTOS As New List(Of Double)(New Double() {SRF0, SRF01, SRF02, SRF03, SRF04, SRF05})
         Dim SB As Double
-        Dim SRF0SEL As Double = varmf1(ds - 1)
+        Dim SRF0SEL As Double = INV_ACHATAMENTOS(IDAT)
         SB = SA * (1 - 1 / SRF0SEL)
 
         Dim SE1 As Double = Sqrt(SA ^ 2 - SB ^ 2) / SA
