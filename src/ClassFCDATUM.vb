@@ -1067,7 +1067,7 @@ Public Class ClassFCDATUM
         If MO6 > MOMAX Then MOMAX = MO6
         If MO6 < MOMIN Then MOMIN = MO6
 
-        Dim EVHT As New List(Of Integer)(New Integer() {MO1, MO2, MO3, MO4, MO5, MO6})
+        Dim SENTIDOS As New List(Of Integer)(New Integer() {MO1, MO2, MO3, MO4, MO5, MO6})
 
         ' The nonzero MOk, if there is one, becomes SENTIDO. Example: IDAT1 = 1 and IDAT2 = 0 give
         ' MO1 = −1, so SENTIDO = −1, SENA = 1 and tx = 138.7 × −1 = −138.7.
@@ -1079,16 +1079,16 @@ Public Class ClassFCDATUM
 
         ' When both datums are equal, no MOk is set and SENTIDO is 0. IndexOf(0) then picks entry
         ' 1, and every shift is multiplied by zero.
-        SENA = EVHT.IndexOf(SENTIDO) + 1
+        SENA = SENTIDOS.IndexOf(SENTIDO) + 1
 
-        Dim VVHT As New List(Of Double)(New Double() {DX1, DX2, DX3, DX4, DX5, DX6})
-        Dim despx As Double = VVHT(SENA - 1) * SENTIDO
+        Dim TRANSL_X As New List(Of Double)(New Double() {DX1, DX2, DX3, DX4, DX5, DX6})
+        Dim despx As Double = TRANSL_X(SENA - 1) * SENTIDO
 
-        Dim VVHN As New List(Of Double)(New Double() {DY1, DY2, DY3, DY4, DY5, DY6})
-        Dim despyx As Double = VVHN(SENA - 1) * SENTIDO
+        Dim TRANSL_Y As New List(Of Double)(New Double() {DY1, DY2, DY3, DY4, DY5, DY6})
+        Dim despy As Double = TRANSL_Y(SENA - 1) * SENTIDO
 
-        Dim VVHE0 As New List(Of Double)(New Double() {DZ1, DZ2, DZ3, DZ4, DZ5, DZ6})
-        Dim despzx As Double = VVHE0(SENA - 1) * SENTIDO
+        Dim TRANSL_Z As New List(Of Double)(New Double() {DZ1, DZ2, DZ3, DZ4, DZ5, DZ6})
+        Dim despz As Double = TRANSL_Z(SENA - 1) * SENTIDO
 
         ' Only indexes 0 to 3 set an ellipsoid. Any other index leaves aa0 or astar at 0, and the
         ' formulas below then yield infinities or NaN.
@@ -1136,8 +1136,8 @@ Public Class ClassFCDATUM
 
         Dim tx, ty, tz As Double
         tx = despx
-        ty = despyx
-        tz = despzx
+        ty = despy
+        tz = despz
 
         Dim pphi, plam As Double
         pphi = RADIANOS(XLAT1)
@@ -1455,7 +1455,7 @@ Public Class ClassFCDATUM
         If MO6 > MOMAX Then MOMAX = MO6
         If MO6 < MOMIN Then MOMIN = MO6
 
-        Dim EVHT As New List(Of Integer)(New Integer() {MO1, MO2, MO3, MO4, MO5, MO6})
+        Dim SENTIDOS As New List(Of Integer)(New Integer() {MO1, MO2, MO3, MO4, MO5, MO6})
 
         If MOMAX <> 0 Then
             SENTIDO = MOMAX
@@ -1463,16 +1463,16 @@ Public Class ClassFCDATUM
             SENTIDO = MOMIN
         End If
 
-        SENA = EVHT.IndexOf(SENTIDO) + 1
+        SENA = SENTIDOS.IndexOf(SENTIDO) + 1
 
-        Dim VVHT As New List(Of Double)(New Double() {DX1, DX2, DX3, DX4, DX5, DX6})
-        Dim despx As Double = VVHT(SENA - 1) * SENTIDO
+        Dim TRANSL_X As New List(Of Double)(New Double() {DX1, DX2, DX3, DX4, DX5, DX6})
+        Dim despx As Double = TRANSL_X(SENA - 1) * SENTIDO
 
-        Dim VVHN As New List(Of Double)(New Double() {DY1, DY2, DY3, DY4, DY5, DY6})
-        Dim despyx As Double = VVHN(SENA - 1) * SENTIDO
+        Dim TRANSL_Y As New List(Of Double)(New Double() {DY1, DY2, DY3, DY4, DY5, DY6})
+        Dim despy As Double = TRANSL_Y(SENA - 1) * SENTIDO
 
-        Dim VVHE0 As New List(Of Double)(New Double() {DZ1, DZ2, DZ3, DZ4, DZ5, DZ6})
-        Dim despzx As Double = VVHE0(SENA - 1) * SENTIDO
+        Dim TRANSL_Z As New List(Of Double)(New Double() {DZ1, DZ2, DZ3, DZ4, DZ5, DZ6})
+        Dim despz As Double = TRANSL_Z(SENA - 1) * SENTIDO
 
         If IDAT1 = 0 Then
             aa0 = aSEM001
@@ -1518,8 +1518,8 @@ Public Class ClassFCDATUM
 
         Dim tx, ty, tz As Double
         tx = despx
-        ty = despyx
-        tz = despzx
+        ty = despy
+        tz = despz
 
         Dim pphi, plam As Double
         pphi = RADIANOS(XLAT1)
