@@ -321,7 +321,7 @@ Public Class ClassFCDATUM
 
         Dim TN, TE As Double
         Dim TMC As Integer
-        Dim bmultipy As Integer
+        Dim SINAL_NS As Integer
 
         TN = XUTMN
         TE = XUTME
@@ -336,12 +336,12 @@ Public Class ClassFCDATUM
             TMC = TMC * (1)
         End If
 
-        ' If XNS is neither N nor S, bmultipy stays 0 and the southern branches below are taken.
+        ' If XNS is neither N nor S, SINAL_NS stays 0 and the southern branches below are taken.
         If (XNS = "N") Then
-            bmultipy = 1
+            SINAL_NS = 1
         End If
         If (XNS = "S") Then
-            bmultipy = -1
+            SINAL_NS = -1
         End If
 
         Dim A, B As Double
@@ -383,7 +383,6 @@ Public Class ClassFCDATUM
         End If
 
         Dim ECC_1 As Double = Sqrt(1 - (B / A) ^ 2)
-        Dim ECC_Q As Double = ECC_1
         Dim K0 As Double = 0.9996
         Dim FE As Double = 500000
 
@@ -403,7 +402,7 @@ Public Class ClassFCDATUM
         Dim BT7 As Double = 0.03973552796306703 * XN ^ 7 - 0.03993272440972094 * XN ^ 8 - 0.23917275861375797 * XN ^ 9 + 0.34215442318796035 * XN ^ 10
 
         Dim XI0 As Double
-        If bmultipy = 1 Then
+        If SINAL_NS = 1 Then
             ' Southern northings are measured from the 10,000,000 m false origin, so the distance
             ' to the equator is 10,000,000 − TN. The sign is restored after the latitude is found.
             XI0 = TN / (K0 * AREC)
@@ -424,41 +423,41 @@ Public Class ClassFCDATUM
         'Newton-Raphson iterations for the latitude
         Dim TAU_0 As Double = TAU1
         ' Each step evaluates f(τ) = τ′(τ) − TAU1 and its derivative to solve for τ = tan φ. There
-        ' are seven fixed steps and no convergence test. ECC_Q equals ECC_1, so every step uses
-        ' the same eccentricity. At the equator TAU_0 is 0, and ATanH then receives 0.
+        ' are seven fixed steps and no convergence test. At the equator TAU_0 is 0, and ATanH
+        ' then receives 0.
         Dim SIG0 As Double = Sinh(ECC_1 * ATanH(ECC_1 * TAU_0 / Sqrt(1 + TAU_0 ^ 2)))
         Dim FT0 As Double = TAU_0 * Sqrt(1 + SIG0 ^ 2) - SIG0 * Sqrt(1 + TAU_0 ^ 2) - TAU1
         Dim DFT0 As Double = (Sqrt((1 + SIG0 ^ 2) * (1 + TAU_0 ^ 2)) - SIG0 * TAU_0) * (1 - ECC_1 ^ 2) * Sqrt(1 + TAU_0 ^ 2) / (1 + (1 - ECC_1 ^ 2) * TAU_0 ^ 2)
         Dim TAU_1 As Double = TAU_0 - FT0 / DFT0
 
-        Dim SIG1 As Double = Sinh(ECC_Q * ATanH(ECC_Q * TAU_1 / Sqrt(1 + TAU_1 ^ 2)))
+        Dim SIG1 As Double = Sinh(ECC_1 * ATanH(ECC_1 * TAU_1 / Sqrt(1 + TAU_1 ^ 2)))
         Dim FT1 As Double = TAU_1 * Sqrt(1 + SIG1 ^ 2) - SIG1 * Sqrt(1 + TAU_1 ^ 2) - TAU1
-        Dim DFT1 As Double = (Sqrt((1 + SIG1 ^ 2) * (1 + TAU_1 ^ 2)) - SIG1 * TAU_1) * (1 - ECC_Q ^ 2) * Sqrt(1 + TAU_1 ^ 2) / (1 + (1 - ECC_Q ^ 2) * TAU_1 ^ 2)
+        Dim DFT1 As Double = (Sqrt((1 + SIG1 ^ 2) * (1 + TAU_1 ^ 2)) - SIG1 * TAU_1) * (1 - ECC_1 ^ 2) * Sqrt(1 + TAU_1 ^ 2) / (1 + (1 - ECC_1 ^ 2) * TAU_1 ^ 2)
         Dim TAU_2 As Double = TAU_1 - FT1 / DFT1
 
-        Dim SIG2 As Double = Sinh(ECC_Q * ATanH(ECC_Q * TAU_2 / Sqrt(1 + TAU_2 ^ 2)))
+        Dim SIG2 As Double = Sinh(ECC_1 * ATanH(ECC_1 * TAU_2 / Sqrt(1 + TAU_2 ^ 2)))
         Dim FT2 As Double = TAU_2 * Sqrt(1 + SIG2 ^ 2) - SIG2 * Sqrt(1 + TAU_2 ^ 2) - TAU1
-        Dim DFT2 As Double = (Sqrt((1 + SIG2 ^ 2) * (1 + TAU_2 ^ 2)) - SIG2 * TAU_2) * (1 - ECC_Q ^ 2) * Sqrt(1 + TAU_2 ^ 2) / (1 + (1 - ECC_Q ^ 2) * TAU_2 ^ 2)
+        Dim DFT2 As Double = (Sqrt((1 + SIG2 ^ 2) * (1 + TAU_2 ^ 2)) - SIG2 * TAU_2) * (1 - ECC_1 ^ 2) * Sqrt(1 + TAU_2 ^ 2) / (1 + (1 - ECC_1 ^ 2) * TAU_2 ^ 2)
         Dim TAU_3 As Double = TAU_2 - FT2 / DFT2
 
-        Dim SIG3 As Double = Sinh(ECC_Q * ATanH(ECC_Q * TAU_3 / Sqrt(1 + TAU_3 ^ 2)))
+        Dim SIG3 As Double = Sinh(ECC_1 * ATanH(ECC_1 * TAU_3 / Sqrt(1 + TAU_3 ^ 2)))
         Dim FT3 As Double = TAU_3 * Sqrt(1 + SIG3 ^ 2) - SIG3 * Sqrt(1 + TAU_3 ^ 2) - TAU1
-        Dim DFT3 As Double = (Sqrt((1 + SIG3 ^ 2) * (1 + TAU_3 ^ 2)) - SIG3 * TAU_3) * (1 - ECC_Q ^ 2) * Sqrt(1 + TAU_3 ^ 2) / (1 + (1 - ECC_Q ^ 2) * TAU_3 ^ 2)
+        Dim DFT3 As Double = (Sqrt((1 + SIG3 ^ 2) * (1 + TAU_3 ^ 2)) - SIG3 * TAU_3) * (1 - ECC_1 ^ 2) * Sqrt(1 + TAU_3 ^ 2) / (1 + (1 - ECC_1 ^ 2) * TAU_3 ^ 2)
         Dim TAU_4 As Double = TAU_3 - FT3 / DFT3
 
-        Dim SIG4 As Double = Sinh(ECC_Q * ATanH(ECC_Q * TAU_4 / Sqrt(1 + TAU_4 ^ 2)))
+        Dim SIG4 As Double = Sinh(ECC_1 * ATanH(ECC_1 * TAU_4 / Sqrt(1 + TAU_4 ^ 2)))
         Dim FT4 As Double = TAU_4 * Sqrt(1 + SIG4 ^ 2) - SIG4 * Sqrt(1 + TAU_4 ^ 2) - TAU1
-        Dim DFT4 As Double = (Sqrt((1 + SIG4 ^ 2) * (1 + TAU_4 ^ 2)) - SIG4 * TAU_4) * (1 - ECC_Q ^ 2) * Sqrt(1 + TAU_4 ^ 2) / (1 + (1 - ECC_Q ^ 2) * TAU_4 ^ 2)
+        Dim DFT4 As Double = (Sqrt((1 + SIG4 ^ 2) * (1 + TAU_4 ^ 2)) - SIG4 * TAU_4) * (1 - ECC_1 ^ 2) * Sqrt(1 + TAU_4 ^ 2) / (1 + (1 - ECC_1 ^ 2) * TAU_4 ^ 2)
         Dim TAU_5 As Double = TAU_4 - FT4 / DFT4
 
-        Dim SIG5 As Double = Sinh(ECC_Q * ATanH(ECC_Q * TAU_5 / Sqrt(1 + TAU_5 ^ 2)))
+        Dim SIG5 As Double = Sinh(ECC_1 * ATanH(ECC_1 * TAU_5 / Sqrt(1 + TAU_5 ^ 2)))
         Dim FT5 As Double = TAU_5 * Sqrt(1 + SIG5 ^ 2) - SIG5 * Sqrt(1 + TAU_5 ^ 2) - TAU1
-        Dim DFT5 As Double = (Sqrt((1 + SIG5 ^ 2) * (1 + TAU_5 ^ 2)) - SIG5 * TAU_5) * (1 - ECC_Q ^ 2) * Sqrt(1 + TAU_5 ^ 2) / (1 + (1 - ECC_Q ^ 2) * TAU_5 ^ 2)
+        Dim DFT5 As Double = (Sqrt((1 + SIG5 ^ 2) * (1 + TAU_5 ^ 2)) - SIG5 * TAU_5) * (1 - ECC_1 ^ 2) * Sqrt(1 + TAU_5 ^ 2) / (1 + (1 - ECC_1 ^ 2) * TAU_5 ^ 2)
         Dim TAU_6 As Double = TAU_5 - FT5 / DFT5
 
-        Dim SIG6 As Double = Sinh(ECC_Q * ATanH(ECC_Q * TAU_6 / Sqrt(1 + TAU_6 ^ 2)))
+        Dim SIG6 As Double = Sinh(ECC_1 * ATanH(ECC_1 * TAU_6 / Sqrt(1 + TAU_6 ^ 2)))
         Dim FT6 As Double = TAU_6 * Sqrt(1 + SIG6 ^ 2) - SIG6 * Sqrt(1 + TAU_6 ^ 2) - TAU1
-        Dim DFT6 As Double = (Sqrt((1 + SIG6 ^ 2) * (1 + TAU_6 ^ 2)) - SIG6 * TAU_6) * (1 - ECC_Q ^ 2) * Sqrt(1 + TAU_6 ^ 2) / (1 + (1 - ECC_Q ^ 2) * TAU_6 ^ 2)
+        Dim DFT6 As Double = (Sqrt((1 + SIG6 ^ 2) * (1 + TAU_6 ^ 2)) - SIG6 * TAU_6) * (1 - ECC_1 ^ 2) * Sqrt(1 + TAU_6 ^ 2) / (1 + (1 - ECC_1 ^ 2) * TAU_6 ^ 2)
         Dim TAU_7 As Double = TAU_6 - FT6 / DFT6
 
         Dim LONX As Double = LAMBDA1 * 180 / PI
@@ -468,7 +467,7 @@ Public Class ClassFCDATUM
         Dim LATABS As Double = Abs(LATX)
 
         Dim LATF As Double
-        If bmultipy = 1 Then
+        If SINAL_NS = 1 Then
             LATF = LATABS
         Else
             LATF = LATABS * (-1)
