@@ -84,7 +84,7 @@ Public Class ClassFCDATUM
             cSTRURL = cSTRURL + "&marker=" + textoA + ";" + textoB
             cSTRURL = cSTRURL + ";;Ponto%20Indicado;;TOPOCAD2000"
 
-            Dim oInfo As Object = New ProcessStartInfo
+            Dim oInfo As New ProcessStartInfo
 
             oInfo.FileName = cSTRURL
             ' UseShellExecute must be True for Process.Start to hand a URL to the default browser.
@@ -1721,10 +1721,7 @@ Public Class ClassFCDATUM
 
         End Try
 
-        Dim s As String
-        s = cARQRES
-
-        Return s
+        Return cARQRES
 
     End Function
 
