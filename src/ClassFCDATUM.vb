@@ -2106,7 +2106,7 @@ Public Class ClassFCDATUM
 
         Dim rb As TypedValue() = rbfArgs.AsArray
         Dim dadosX1 As Double = CType(rb.GetValue(0), TypedValue).Value
-        Dim XXX As String = CType(rb.GetValue(1), TypedValue).Value
+        Dim TIPO As String = CType(rb.GetValue(1), TypedValue).Value
 
         Dim dadosDegGMS As String
         Dim DG, DM, DS As Double
@@ -2158,7 +2158,7 @@ Public Class ClassFCDATUM
             ss = Format(Math.Abs(DS), "00.00000000")
         End If
 
-        Select Case XXX
+        Select Case TIPO
             Case "LAT"
                 sSinal = "S"
                 If iAngDeg > 0 Then sSinal = "N"
@@ -2187,7 +2187,7 @@ Public Class ClassFCDATUM
 
         Dim rb As TypedValue() = rbfArgs.AsArray
         Dim dadosX1 As Double = CType(rb.GetValue(0), TypedValue).Value
-        Dim XXX As String = CType(rb.GetValue(1), TypedValue).Value
+        Dim TIPO As String = CType(rb.GetValue(1), TypedValue).Value
         Dim iCHOICE1 As Integer = CType(rb.GetValue(2), TypedValue).Value
 
 
@@ -2236,7 +2236,7 @@ Public Class ClassFCDATUM
             ss = Format(Math.Abs(DS), "00.00000000")
         End If
 
-        Select Case XXX
+        Select Case TIPO
             Case "LAT"
                 sSinal = "S"
                 If iAngDeg > 0 Then sSinal = "N"
