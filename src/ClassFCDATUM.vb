@@ -2328,12 +2328,12 @@ Public Class ClassFCDATUM
     End Function
 
     ''' <summary>
-    ''' 4 × Atan(1) is π. ANGG is ByRef but only read, so the caller's variable is left unchanged.
+    ''' ANGG is ByRef but only read, so the caller's variable is left unchanged.
     ''' </summary>
     Private Function RADIANOS(ByRef ANGG As Double) As Double
         Dim ANGR As Double
 
-        ANGR = ANGG * (4 * Math.Atan(1) / 180)
+        ANGR = ANGG * (PI / 180)
 
         RADIANOS = ANGR
     End Function
@@ -2341,7 +2341,7 @@ Public Class ClassFCDATUM
     Private Function GRAUS(ByRef ANGR As Double) As Double
         Dim ANGG As Double
 
-        ANGG = ANGR * (180 / (4 * Math.Atan(1)))
+        ANGG = ANGR * (180 / PI)
 
         GRAUS = ANGG
 
