@@ -258,12 +258,12 @@ Public Class ClassFCDATUM
             sw.Close()
 
             RETCOD = 1
-            Dim cSTRBAT1 As String = XDRV + "GDAL-GEOUTM.BAT"
-            Dim oInfo1 As New ProcessStartInfo(cSTRBAT1, XDATUM)
-            oInfo1.CreateNoWindow = True
-            oInfo1.WindowStyle = ProcessWindowStyle.Hidden
+            Dim cSTRBAT As String = XDRV + "GDAL-GEOUTM.BAT"
+            Dim oInfo As New ProcessStartInfo(cSTRBAT, XDATUM)
+            oInfo.CreateNoWindow = True
+            oInfo.WindowStyle = ProcessWindowStyle.Hidden
 
-            Dim oProcess As Process = Process.Start(oInfo1)
+            Dim oProcess As Process = Process.Start(oInfo)
             oProcess.WaitForExit()
 
             ARQTXT = XDRV + "GDAL\\" + "GEOUTM-UTMX.TXT"
