@@ -2013,15 +2013,15 @@ Public Class ClassFCDATUM
         Dim FIMN As Double = XRTMN
         Dim SNS As String = XNS
 
-        Dim FIMN2 As Double = (400000 - FIME) * Sign(400000 - FIME)
-        Dim FIME2 As Double = 5000000 - FIMN
+        Dim FIME2 As Double = (400000 - FIME) * Sign(400000 - FIME)
+        Dim FIMN2 As Double = 5000000 - FIMN
 
         Dim H1 As Double = 1 + (3 / 4) * (Math.Sqrt(ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX) ^ 2 + (45 / 64) * (Math.Sqrt(ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX) ^ 4 + (175 / 256) * (Math.Sqrt(ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX) ^ 6 + (11025 / 16384) * (Math.Sqrt(ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX) ^ 8 + (43659 / 65536) * (Math.Sqrt(ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX) ^ 10
         Dim H2 As Double = (3 / 4) * (Math.Sqrt(ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX) ^ 2 + (15 / 16) * (Math.Sqrt(ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX) ^ 4 + (525 / 512) * (Math.Sqrt(ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX) ^ 6 + (2205 / 2048) * (Math.Sqrt(ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX) ^ 8 + (72765 / 65536) * (Math.Sqrt(ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX) ^ 10
 
         Dim H0 As Double = H1 * ESEMIX * (1 - (ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX ^ 2) * PI / 180
 
-        Dim LAT1 As Double = FIME2 / 0.999995 * (1 / H0)
+        Dim LAT1 As Double = FIMN2 / 0.999995 * (1 / H0)
 
         Dim N1 As Double = H2 * ESEMIX * (1 - (ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX ^ 2) / 2
 
@@ -2035,11 +2035,11 @@ Public Class ClassFCDATUM
         Dim N4 As Double = HI1 * ESEMIX * (1 - (ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX ^ 2) / 8
         Dim N5 As Double = HI2 * ESEMIX * (1 - (ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX ^ 2) / 10
 
-        Dim LAT2 As Double = 1 / H0 * (FIME2 / 0.999995 + N1 * Sin(2 * RADIANOS(LAT1)) - N2 * Sin(4 * RADIANOS(LAT1)) + N3 * Sin(6 * RADIANOS(LAT1)) - N4 * Sin(8 * RADIANOS(LAT1)) + N5 * Sin(10 * RADIANOS(LAT1)))
-        Dim LAT3 As Double = 1 / H0 * (FIME2 / 0.999995 + N1 * Sin(2 * RADIANOS(LAT2)) - N2 * Sin(4 * RADIANOS(LAT2)) + N3 * Sin(6 * RADIANOS(LAT2)) - N4 * Sin(8 * RADIANOS(LAT2)) + N5 * Sin(10 * RADIANOS(LAT2)))
-        Dim LAT4 As Double = 1 / H0 * (FIME2 / 0.999995 + N1 * Sin(2 * RADIANOS(LAT3)) - N2 * Sin(4 * RADIANOS(LAT3)) + N3 * Sin(6 * RADIANOS(LAT3)) - N4 * Sin(8 * RADIANOS(LAT3)) + N5 * Sin(10 * RADIANOS(LAT3)))
-        Dim LAT5 As Double = 1 / H0 * (FIME2 / 0.999995 + N1 * Sin(2 * RADIANOS(LAT4)) - N2 * Sin(4 * RADIANOS(LAT4)) + N3 * Sin(6 * RADIANOS(LAT4)) - N4 * Sin(8 * RADIANOS(LAT4)) + N5 * Sin(10 * RADIANOS(LAT4)))
-        Dim LAT6 As Double = 1 / H0 * (FIME2 / 0.999995 + N1 * Sin(2 * RADIANOS(LAT5)) - N2 * Sin(4 * RADIANOS(LAT5)) + N3 * Sin(6 * RADIANOS(LAT5)) - N4 * Sin(8 * RADIANOS(LAT5)) + N5 * Sin(10 * RADIANOS(LAT5)))
+        Dim LAT2 As Double = 1 / H0 * (FIMN2 / 0.999995 + N1 * Sin(2 * RADIANOS(LAT1)) - N2 * Sin(4 * RADIANOS(LAT1)) + N3 * Sin(6 * RADIANOS(LAT1)) - N4 * Sin(8 * RADIANOS(LAT1)) + N5 * Sin(10 * RADIANOS(LAT1)))
+        Dim LAT3 As Double = 1 / H0 * (FIMN2 / 0.999995 + N1 * Sin(2 * RADIANOS(LAT2)) - N2 * Sin(4 * RADIANOS(LAT2)) + N3 * Sin(6 * RADIANOS(LAT2)) - N4 * Sin(8 * RADIANOS(LAT2)) + N5 * Sin(10 * RADIANOS(LAT2)))
+        Dim LAT4 As Double = 1 / H0 * (FIMN2 / 0.999995 + N1 * Sin(2 * RADIANOS(LAT3)) - N2 * Sin(4 * RADIANOS(LAT3)) + N3 * Sin(6 * RADIANOS(LAT3)) - N4 * Sin(8 * RADIANOS(LAT3)) + N5 * Sin(10 * RADIANOS(LAT3)))
+        Dim LAT5 As Double = 1 / H0 * (FIMN2 / 0.999995 + N1 * Sin(2 * RADIANOS(LAT4)) - N2 * Sin(4 * RADIANOS(LAT4)) + N3 * Sin(6 * RADIANOS(LAT4)) - N4 * Sin(8 * RADIANOS(LAT4)) + N5 * Sin(10 * RADIANOS(LAT4)))
+        Dim LAT6 As Double = 1 / H0 * (FIMN2 / 0.999995 + N1 * Sin(2 * RADIANOS(LAT5)) - N2 * Sin(4 * RADIANOS(LAT5)) + N3 * Sin(6 * RADIANOS(LAT5)) - N4 * Sin(8 * RADIANOS(LAT5)) + N5 * Sin(10 * RADIANOS(LAT5)))
 
         Dim LAT13 As Double = Math.Tan(RADIANOS(LAT6) * Sign(LAT6))
 
@@ -2060,7 +2060,7 @@ Public Class ClassFCDATUM
 
         LONC3 = (1 / Cos(RADIANOS(LAT6) * Sign(LAT6))) / (6 * (ESEMIX / Math.Sqrt(1 - (ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIX ^ 2 * Sin(RADIANOS(LAT6)) ^ 2)) ^ 3 * Sin(RADIANOS(0.000277777777777777))) * (1 + 2 * Math.Tan(RADIANOS(LAT6) * Sign(LAT6)) ^ 2 + (ESEMIX ^ 2 - ESEMIY ^ 2) / ESEMIY ^ 2 * Cos(RADIANOS(LAT6) * Sign(LAT6)) ^ 2) * 1.0000150001500012 * 1.0E+18
 
-        QQ = 0.000001 * FIMN2
+        QQ = 0.000001 * FIME2
 
         LATRES = (LAT6 * 3600 - LATC2 * QQ ^ 2 + LATC4 * QQ ^ 4 - LATC6 * QQ ^ 6) / 3600
 
